@@ -28,6 +28,9 @@ Module Updater
                 logWriter.WriteLine($"{DateTime.Now} - Waiting for the main application to exit.")
                 logWriter.Flush()
                 Thread.Sleep(5000)
+                For Each mainApp As Process In Process.GetProcessesByName(Path.GetFileNameWithoutExtension(mainAppPath))
+                    mainApp.WaitForExit()
+                Next
 
                 Dim tempExtractPath As String = Path.Combine(Path.GetTempPath(), "GrooveUpdate")
 

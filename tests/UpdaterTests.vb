@@ -6,11 +6,11 @@ Public Class UpdaterTests
     Private ReadOnly work As String = Directory.CreateTempSubdirectory().FullName
     Private ReadOnly logPath As String = Path.Combine(AppContext.BaseDirectory, "updater.log")
     Private ReadOnly marker As String = Path.Combine(work, "started")
-    Private ReadOnly mainApp As String = Path.Combine(work, "main.sh")
+    Private ReadOnly mainApp As String = Path.Combine(work, "mainapp")
     Private ReadOnly zipPath As String = Path.Combine(work, "update.zip")
 
     Public Sub New()
-        File.WriteAllText(mainApp, $"#!/bin/sh{vbLf}touch '{marker}'{vbLf}")
+        File.WriteAllText(mainApp, $"#!/bin/sh{vbLf}if [ -n ""$1"" ]; then sleep ""$1""; else touch '{marker}'; fi{vbLf}")
         File.SetUnixFileMode(mainApp, UnixFileMode.UserRead Or UnixFileMode.UserWrite Or UnixFileMode.UserExecute)
         File.Delete(logPath)
     End Sub
@@ -32,9 +32,11 @@ Public Class UpdaterTests
         File.WriteAllText(Path.Combine(src, "Updater.dll"), "dll")
         File.WriteAllText(Path.Combine(app, "main.txt"), "old")
         ZipFile.CreateFromDirectory(src, zipPath)
+        Dim running As Process = Process.Start(mainApp, "7")
 
         Dim log As String = RunAndReadLog(mainApp, zipPath, app)
 
+        Assert.True(running.HasExited)
         Assert.Equal("new", File.ReadAllText(Path.Combine(app, "main.txt")))
         Assert.Equal("data", File.ReadAllText(Path.Combine(app, "sub", "data.txt")))
         Assert.Equal("exe", File.ReadAllText(Path.Combine(app, "Updater.newexe")))
