@@ -81,8 +81,7 @@ Module Updater
             Directory.CreateDirectory(destDir)
         End If
 
-        Dim files() As FileInfo = dir.GetFiles()
-        For Each file As FileInfo In files
+        For Each file As FileInfo In dir.GetFiles()
             Dim destFile As String = Path.Combine(destDir, file.Name)
 
             If file.Name.Equals("Updater.exe", StringComparison.OrdinalIgnoreCase) Then
